@@ -197,12 +197,30 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub ShowWorkbook_SalvaUnNuovoFileNellaCartellaTemporanea()
+    Public Sub ShowWorkbook_SalvaUnNuovoFileEloApreNelProgramma()
         Dim wb As SpreadsheetGear.IWorkbook = SpreadsheetGear.Factory.GetWorkbook
         wb.Worksheets.Add().Cells(1, 2).Value = "valore"
-        Dim f As New Excel.FunzioniExcel
+        ' A spreadsheet program of the test's own, first on PATH, notes the file it is asked to open.
+        Dim cartella As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString)).FullName
+        Dim aperto As String = IO.Path.Combine(cartella, "aperto")
+        IO.File.WriteAllText(IO.Path.Combine(cartella, "excel"), "#!/bin/sh" & vbLf & "echo ""$1"" > " & aperto & vbLf)
+        Process.Start("chmod", "+x " & cartella & "/excel").WaitForExit()
+        Dim path As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", cartella & ":" & path)
+        Try
+            Call New Excel.FunzioniExcel().ShowWorkbook(wb, Impostazioni)
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+        End Try
+        For i As Integer = 1 To 50
+            If IO.File.Exists(aperto) AndAlso New IO.FileInfo(aperto).Length > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
 
-        Dim fogli As ExcelWorksheets = Esporta(Sub() f.ShowWorkbook(wb, Impostazioni))
+        Dim file As String = IO.File.ReadAllText(aperto).TrimEnd
+        Assert.Equal(IO.Path.GetTempPath, IO.Path.GetDirectoryName(file) & IO.Path.DirectorySeparatorChar)
+        Assert.EndsWith(".xlsx", file)
+        Dim fogli As ExcelWorksheets = New ExcelPackage(New IO.FileInfo(file)).Workbook.Worksheets
         Assert.Equal(2, fogli.Count)
         Assert.Equal("valore", fogli(2).Cells("C2").Value)
     End Sub
