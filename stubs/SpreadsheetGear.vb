@@ -13,19 +13,16 @@ Namespace SpreadsheetGear
         Right = 4
     End Enum
     Public Enum VAlign
-        Top
-        Center
-        Bottom
+        Center = 1
     End Enum
     Public Enum LineStyle
         None
         Continuous
     End Enum
+    ''' <summary>Each edge's place among the four that IBorders holds.</summary>
     Public Enum BordersIndex
-        EdgeLeft
-        EdgeTop
-        EdgeRight
-        EdgeBottom
+        EdgeTop = 1
+        EdgeBottom = 3
     End Enum
 
     Public Class Factory
