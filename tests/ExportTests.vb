@@ -76,6 +76,7 @@ Public Class ExportTests
         Assert.Equal("A1:A3", foglio.Dimension.Address)
         Assert.True(d.IsDisposed)
     End Sub
+
     <Fact>
     Public Sub EsportazioneStart_ScriveOgniTipoDiColonnaESaltaLeNascoste()
         Dim t As DataTable = Tabella(New DataColumn("Testo", GetType(String)), New DataColumn("Numero", GetType(Double)),
