@@ -63,11 +63,9 @@ Public Class ExportToExcel
                             ' Only the two custom column types can be hidden; any other column
                             ' type counts as visible.
                             If TypeOf Celle Is Configurazioni.MyDataGridTextColumn Then
-                                Dim MycolTextBox As Configurazioni.MyDataGridTextColumn = CType(Celle, Configurazioni.MyDataGridTextColumn)
-                                Visibile = MycolTextBox.Visibile
+                                Visibile = CType(Celle, Configurazioni.MyDataGridTextColumn).Visibile
                             ElseIf TypeOf Celle Is Configurazioni.MyDataGridNumericColumn Then
-                                Dim MycolTextBox As Configurazioni.MyDataGridNumericColumn = CType(Celle, Configurazioni.MyDataGridNumericColumn)
-                                Visibile = MycolTextBox.Visibile
+                                Visibile = CType(Celle, Configurazioni.MyDataGridNumericColumn).Visibile
                             End If
                             If Visibile Then
                                 If Celle.DataField.Length > 0 Then
@@ -234,9 +232,9 @@ Public Class ExportToExcel
                     Visibile = MycolTextBox.Visibile
                     Split = MycolTextBox.Split
                 ElseIf TypeOf Celle Is Configurazioni.MyDataGridNumericColumn Then
-                    Dim MycolTextBox As Configurazioni.MyDataGridNumericColumn = CType(Celle, Configurazioni.MyDataGridNumericColumn)
-                    Visibile = MycolTextBox.Visibile
-                    Split = CType(MycolTextBox, Configurazioni.MyDataGridTextColumn).Split
+                    Dim MycolNumeric As Configurazioni.MyDataGridNumericColumn = CType(Celle, Configurazioni.MyDataGridNumericColumn)
+                    Visibile = MycolNumeric.Visibile
+                    Split = MycolNumeric.Split
                 End If
                 If Visibile Then
                     If Celle.DataField.Length > 0 Then
