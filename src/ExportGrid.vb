@@ -104,8 +104,8 @@ Public Class ExportGrid
 
         With ProgressExport
             .Top = 20 * ConfigurazioniSoftware.Constants.Screen.Height_FattoreMoltiplicativo
-            .Left = (10) * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
-            .Width = (500) * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
+            .Left = 10 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
+            .Width = 500 * ConfigurazioniSoftware.Constants.Screen.Width_FattoreMoltiplicativo
             ' One step per DataView row: the exporter signals once per written data row, and group
             ' and footer rows are not counted.
             .Maximum = CType(Me.GridToExport.DataSource, DataView).Count
